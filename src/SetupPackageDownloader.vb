@@ -6,7 +6,8 @@ Imports System.Threading
 
 Module SetupPackageDownloader
 
-    Public Const HttpSetupBaseUrl As String = "https://www.vendor.example/ge_remote_desktop/setup/"
+    ' HTTP_SETUP_BASE_URL (sa "/" na kraju, kao podrazumevana) preusmerava setup na drugi web folder, npr. lokalni.
+    Public ReadOnly HttpSetupBaseUrl As String = If(Environment.GetEnvironmentVariable("HTTP_SETUP_BASE_URL"), "https://www.vendor.example/ge_remote_desktop/setup/")
     Public Const FtpHost As String = "ftp.vendor.example"
     Public Const FtpUser As String = "setupuser"
     Public Const FtpRemotePath As String = "/public_html/ge_remote_desktop/setup"
