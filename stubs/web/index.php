@@ -1,0 +1,1 @@
+<?php // Stand-in: skripta servera, setup je preskace.
