@@ -27,9 +27,9 @@ Module SetupPackageDownloader
     End Sub
 
     Public Function GetStagingBinFolder() As String
-        Dim roaming As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Mitero", "BrataVikSetup")
+        Dim setupFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Mitero", "BrataVikSetup")
 
-        Return Path.Combine(roaming, "web-bin")
+        Return Path.Combine(setupFolder, "web-bin")
     End Function
 
     Public Sub WipeStaging(ByVal stagingBin As String)
